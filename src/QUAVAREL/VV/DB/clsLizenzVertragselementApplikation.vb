@@ -1,0 +1,15 @@
+Namespace QUAVAREL.VV.DB
+''' <summary>
+''' Record of the table LizenzVertragselementApplikation.
+''' </summary>
+Public Class clsLizenzVertragselementApplikation
+    Inherits clsRecordBase
+
+    Public iLizenzVEApplNr, iVertragselementApplikationNr, iLizenznr As SqlTypes.SqlInt32
+    Public sBemerkung As SqlTypes.SqlString
+    Public bAktiv As SqlTypes.SqlBoolean
+    Public daErstellt_am, daMutiert_am As SqlTypes.SqlDateTime
+    Public iMutierer As SqlTypes.SqlInt32
+
+End Class
+End Namespace
