@@ -1,0 +1,24 @@
+-- Example rows for the README's start command: one source row of each kind.
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (100, 'Wartung Lohn', 12, 1);
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (101, 'Wartung Fibu', 12, 1);
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (102, 'Wartung Fibu Filiale', 12, 1);
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (200, 'Miete Lohn', 5, 1);
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (201, 'Miete Zeit', 5, 1);
+insert into Vertragselement (Vertragselementnr, Bezeichnung, Typ, Aktiv) values (202, 'Miete Kasse Filiale', 5, 1);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (1, 'Lohn', 0, 1, null);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (2, 'Fibu', 1, 1, null);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (3, 'Kasse', 0, 1, null);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (4, 'Kasse Filiale', 1, 1, 3);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (5, 'Zeit', 1, 1, null);
+insert into Applikation (ApplikationNr, Bezeichnung, NurLizenz, Aktiv, Parent_ID) values (6, 'Fibu Filiale', 1, 1, 2);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1001, 100, 1, 1);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1002, 101, 2, 1);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1003, 200, 1, 1);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1004, 201, 5, 1);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1005, 202, 4, 1);
+insert into VertragselementApplikation (VertragselementApplikationnr, Vertragselementnr, Applikationnr, Aktiv) values (1006, 102, 6, 1);
+insert into Lizenzkauf (Lizenzkaufnr, Lizenznr, Vertragselementapplikationnr) values (1, null, 1001);
+insert into Lizenzkauf (Lizenzkaufnr, Lizenznr, Vertragselementapplikationnr) values (2, null, 1003);
+insert into Lizenzkauf (Lizenzkaufnr, Lizenznr, Vertragselementapplikationnr) values (3, null, 1005);
+insert into Lizenzkauf (Lizenzkaufnr, Lizenznr, Vertragselementapplikationnr) values (4, null, 1006);
+update MyKey_Tabelle set Wert = 5000 where Name = 'Vertragselement_Referenz';
