@@ -168,27 +168,27 @@ Class Session
     ''' each with its result set and its own done token (done: DONE in a batch, DONEINPROC in an
     ''' RPC); an error ends the request with an ERROR token.
     ''' </summary>
-    Private Sub Execute(ByVal text As String, ByVal parameters As IEnumerable(Of KeyValuePair(Of String, Object)), ByVal done As Byte)
-        Dim last As Byte = If(done = DoneInProc, DoneProc, Session.Done)
+    Private Sub Execute(ByVal text As String, ByVal parameters As IEnumerable(Of KeyValuePair(Of String, Object)), ByVal statementDone As Byte)
+        Dim last As Byte = If(statementDone = DoneInProc, DoneProc, Done)
         Dim statements As List(Of String) = Split(text)
         SyncLock Program.Database
             Try
                 For i As Integer = 0 To statements.Count - 1
-                    Dim status As Integer = Count Or If(i < statements.Count - 1 OrElse done = DoneInProc, More, 0)
+                    Dim status As Integer = Count Or If(i < statements.Count - 1 OrElse statementDone = DoneInProc, More, 0)
                     Using command As New SqliteCommand(statements(i), Program.Database)
                         For Each p As KeyValuePair(Of String, Object) In parameters
                             command.Parameters.AddWithValue(p.Key, p.Value)
                         Next
                         Using reader As SqliteDataReader = command.ExecuteReader()
                             If reader.FieldCount = 0 Then
-                                EndWith(done, status, 0, Math.Max(0, reader.RecordsAffected))
+                                EndWith(statementDone, status, 0, Math.Max(0, reader.RecordsAffected))
                             Else
-                                EndWith(done, status, &HC1, Result(reader))
+                                EndWith(statementDone, status, &HC1, Result(reader))
                             End If
                         End Using
                     End Using
                 Next
-                If done = DoneInProc OrElse statements.Count = 0 Then EndWith(last, 0, 0, 0)
+                If statementDone = DoneInProc OrElse statements.Count = 0 Then EndWith(last, 0, 0, 0)
             Catch ex As Exception
                 ErrorToken(50000, ex.Message)
                 EndWith(last, Failed, 0, 0)
