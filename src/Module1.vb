@@ -60,7 +60,7 @@ Module Module1
         'Migration Typ1
         '------------------------------------------------
         For i As Integer = 1 To 3
-            Get_Sourcdata(i)
+            If Not Get_Sourcdata(i) Then Continue For
             Printlog("Sourcedatensätze: " & Sourcedaten.Tables(0).Rows.Count.ToString)
             Printlog("Devider")
 
@@ -84,29 +84,31 @@ Module Module1
         Next
 
         'Lizenzmigration Typ 2
-        Get_Sourcdata(4)
-        Printlog("Sourcedatensätze: " & Sourcedaten.Tables(0).Rows.Count.ToString)
-        Printlog("Devider")
-        Dim dr2 As DataRow
-        For Each dr2 In Sourcedaten.Tables(0).Rows
-            ' Every row of query 4 goes to Migration_4, whatever its VTyp or NurLizenz.
-            Migration_4(dr2)
-        Next
-        Printlog("Devider")
-        Printlog("")
-        Printlog("")
+        If Get_Sourcdata(4) Then
+            Printlog("Sourcedatensätze: " & Sourcedaten.Tables(0).Rows.Count.ToString)
+            Printlog("Devider")
+            Dim dr2 As DataRow
+            For Each dr2 In Sourcedaten.Tables(0).Rows
+                ' Every row of query 4 goes to Migration_4, whatever its VTyp or NurLizenz.
+                Migration_4(dr2)
+            Next
+            Printlog("Devider")
+            Printlog("")
+            Printlog("")
+        End If
 
         'Lizenzmigration Typ 3
-        Get_Sourcdata(5)
-        Printlog("Sourcedatensätze: " & Sourcedaten.Tables(0).Rows.Count.ToString)
-        Printlog("Devider")
-        Dim dr3 As DataRow
-        For Each dr3 In Sourcedaten.Tables(0).Rows
-            Migration_5(dr3)
-        Next
-        Printlog("Devider")
-        Printlog("")
-        Printlog("")
+        If Get_Sourcdata(5) Then
+            Printlog("Sourcedatensätze: " & Sourcedaten.Tables(0).Rows.Count.ToString)
+            Printlog("Devider")
+            Dim dr3 As DataRow
+            For Each dr3 In Sourcedaten.Tables(0).Rows
+                Migration_5(dr3)
+            Next
+            Printlog("Devider")
+            Printlog("")
+            Printlog("")
+        End If
 
         FileClose(1)
 
@@ -626,20 +628,20 @@ Module Module1
         If type = 5 Then sda.SelectCommand.CommandText = MainQuery5
 
         ' Clearing first keeps the previous query's result out of Tables(0), which Main reads
-        ' after every call.
+        ' after every call that returns True.
         Sourcedaten.Tables.Clear()
         Dim scb As New SqlClient.SqlCommandBuilder(sda)
 
         Try
             SqlConn.Open()
             sda.Fill(Sourcedaten, "Sourcedaten")
-            SqlConn.Close()
             Printlog("Sourcedaten gelesen.")
             Return True
         Catch ex As Exception
             Printlog("Sourcedaten konnten nicht gelesen werden:" & ex.Message)
             Return False
         Finally
+            SqlConn.Close()
             sda.Dispose()
             scb.Dispose()
         End Try

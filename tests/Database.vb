@@ -26,14 +26,18 @@ Public Class Database
 
     ''' <summary>
     ''' Runs a copy of LizMig.exe with the shipped Params.XML pointed at this database and at a
-    ''' journal of its own, and returns the journal.
+    ''' journal of its own, the source queries numbered in failing reading a missing table, and
+    ''' returns the journal.
     ''' </summary>
-    Public Function RunLizMig(ByVal sim As Boolean) As String
+    Public Function RunLizMig(ByVal sim As Boolean, ByVal ParamArray failing() As Integer) As String
         Dim params As New Xml.XmlDocument
         params.Load(IO.Path.Combine(Here, "Params.XML"))
         params.SelectSingleNode("/Configuration/SQLConnectionString").InnerText = ConnectionString
         params.SelectSingleNode("/Configuration/Journalfile").InnerText = IO.Path.Combine(Folder, "Journal.txt")
         params.SelectSingleNode("/Configuration/Sim").InnerText = sim.ToString()
+        For Each query As Integer In failing
+            params.SelectSingleNode("/Configuration/MainQuery_Typ" & query).InnerText = "select * from Missing"
+        Next
         params.Save(IO.Path.Combine(Folder, "Params.XML"))
         IO.File.Copy(IO.Path.Combine(Here, "LizMig.exe"), IO.Path.Combine(Folder, "LizMig.exe"))
         Using run As Process = Process.Start(New ProcessStartInfo("mono", """" & IO.Path.Combine(Folder, "LizMig.exe") & """") With {.UseShellExecute = False})

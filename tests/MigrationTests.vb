@@ -138,3 +138,18 @@ Public Class SimulationTests
     End Sub
 
 End Class
+
+Public Class SourceQueryTests
+
+    <Fact>
+    Public Sub A_source_query_that_fails_is_skipped_and_the_later_ones_still_run()
+        Using db As New Database(MigrationRun.Rows)
+            Assert.Contains("Sourcedaten konnten nicht gelesen werden", db.RunLizMig(False, 1, 4))
+            Assert.Equal(1001, db.Rows("Lizenzkauf", "Lizenzkaufnr", 1)(0)("Vertragselementapplikationnr"))
+            Assert.NotEqual(1003, db.Rows("Lizenzkauf", "Lizenzkaufnr", 3)(0)("Vertragselementapplikationnr"))
+            Assert.Equal(1005, db.Rows("Lizenzkauf", "Lizenzkaufnr", 5)(0)("Vertragselementapplikationnr"))
+            Assert.NotEqual(1007, db.Rows("Lizenzkauf", "Lizenzkaufnr", 7)(0)("Vertragselementapplikationnr"))
+        End Using
+    End Sub
+
+End Class
