@@ -116,7 +116,7 @@ Module Module1
 
     ''' <summary>
     ''' Re-points every purchase on veapplnralt to veapplnr and lizenznr in one statement. If no
-    ''' purchase matches, nothing changes and no error is raised.
+    ''' purchase matches, nothing changes and no error is raised; a failed statement is raised.
     ''' </summary>
     Public Sub Update_Lizenzkauf(ByVal veapplnr As Integer, ByVal veapplnralt As Integer, ByVal lizenznr As Integer)
 
@@ -141,9 +141,9 @@ Module Module1
             Conn.CloseConnection(True)
 
         Catch ex As Exception
-            ' A failure is only shown in a message box, which waits to be acknowledged. The caller
-            ' then carries on with its next step as if the update had run.
-            MsgBox(ex.Message)
+            ' A failure is written to the journal and raised, so the caller stops before its next step.
+            Printlog(ex.Message)
+            Throw
         Finally
             scm.Dispose()
             sda.Dispose()
