@@ -153,7 +153,7 @@ Module Module1
 
     ''' <summary>
     ''' Returns the first column of the first entry for the application whose Vertragselementnr is
-    ''' not 0, so entries set to -99 still match. 0 means either no match or a failed query.
+    ''' not 0, so entries set to -99 still match. 0 means no match; a failed query is raised.
     ''' </summary>
     Public Function Get_VertragselementApplikation_from_Parent(ByVal ID As Integer) As Integer
 
@@ -166,7 +166,6 @@ Module Module1
         Try
             SqlConn.Open()
             sda.Fill(ds, "Sourcedaten")
-            SqlConn.Close()
 
             If ds.Tables(0).Rows.Count > 0 Then
                 Return CInt(ds.Tables(0).Rows(0)(0))
@@ -175,8 +174,9 @@ Module Module1
             End If
 
         Catch ex As Exception
-            Return 0
+            Throw
         Finally
+            SqlConn.Close()
             sda.Dispose()
             scb.Dispose()
             ds.Dispose()
@@ -186,8 +186,7 @@ Module Module1
 
     ''' <summary>
     ''' Looks up a licence by exact name and returns the first column of the first match. It returns
-    ''' 0 when none match or the query fails, so a failed lookup makes the caller create a new
-    ''' licence.
+    ''' 0 when none match; a failed query is raised, so the caller creates no licence for it.
     ''' </summary>
     Public Function Get_Lizenz(ByVal applikationname As String) As Integer
 
@@ -201,7 +200,6 @@ Module Module1
         Try
             SqlConn.Open()
             sda.Fill(ds, "Sourcedaten")
-            SqlConn.Close()
 
             If ds.Tables(0).Rows.Count > 0 Then
                 Return CInt(ds.Tables(0).Rows(0)(0))
@@ -210,8 +208,9 @@ Module Module1
             End If
 
         Catch ex As Exception
-            Return 0
+            Throw
         Finally
+            SqlConn.Close()
             sda.Dispose()
             scb.Dispose()
             ds.Dispose()
