@@ -62,9 +62,12 @@ Public Class clsLizenz
         Me.cpMainConnectionProvider = Globals.Conn
         Me.iLizenzNr = Nr
         Globals.Conn.OpenConnection()
-        Me.SelectOne()
-        Me.get_umgebung(Me.iLizenzNr.Value)
-        Globals.Conn.CloseConnection(True)
+        Try
+            Me.SelectOne()
+            Me.get_umgebung(Me.iLizenzNr.Value)
+        Finally
+            Globals.Conn.CloseConnection(True)
+        End Try
 
     End Function
     ''' <summary>
@@ -76,8 +79,11 @@ Public Class clsLizenz
         Me.daMutiert_am = Now
         Me.iMutierer = 1
         Globals.Conn.OpenConnection()
-        Me.Update()
-        Globals.Conn.CloseConnection(True)
+        Try
+            Me.Update()
+        Finally
+            Globals.Conn.CloseConnection(True)
+        End Try
 
         Return Me.iLizenzNr.Value
 

@@ -38,8 +38,11 @@ Public Class clsVertragselementApplikation
         Me.daMutiert_am = Now()
         Me.iMutierer = 1
         Globals.Conn.OpenConnection()
-        Me.Update()
-        Globals.Conn.CloseConnection(True)
+        Try
+            Me.Update()
+        Finally
+            Globals.Conn.CloseConnection(True)
+        End Try
         Me.Neuer_Datensatz = False
         Return Me.iVertragselementApplikationnr.Value
     End Function
@@ -113,9 +116,7 @@ Public Class clsVertragselementApplikation
             scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@Returnvalue", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
             Globals.Conn.OpenConnection()
             scmIDCounter.ExecuteNonQuery()
-            ' The output parameter is filled once execution completes, so the connection can be
-            ' closed before reading it.
-            Globals.Conn.CloseConnection(True)
+            ' The output parameter is filled once execution completes.
             ' The name lookup ignores case, so "@returnvalue" finds the parameter added as
             ' "@Returnvalue".
             If scmIDCounter.Parameters("@returnvalue").Value = 1 Then
@@ -128,6 +129,7 @@ Public Class clsVertragselementApplikation
             ' inner exception.
             Throw New System.Exception("clsApplikation::" & scmIDCounter.CommandText & "::Error occured." & ex.Message, ex)
         Finally
+            Globals.Conn.CloseConnection(True)
             scmIDCounter.Dispose()
             daIDCounter.Dispose()
         End Try
@@ -146,11 +148,11 @@ Public Class clsVertragselementApplikation
             scmGet_Data.Parameters.Add(New SqlClient.SqlParameter("@vertragspartnernr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, Vertragspartnernr))
             Globals.Conn.OpenConnection()
             daGet_Data.Fill(dtGet_Data)
-            Globals.Conn.CloseConnection(True)
             Return dtGet_Data
         Catch ex As Exception
             Throw New System.Exception("clsVertragselementApplikation::" & scmGet_Data.CommandText & "::Error occured." & ex.Message, ex)
         Finally
+            Globals.Conn.CloseConnection(True)
             scmGet_Data.Dispose()
             daGet_Data.Dispose()
         End Try
@@ -169,11 +171,11 @@ Public Class clsVertragselementApplikation
             scmGet_Data.Parameters.Add(New SqlClient.SqlParameter("@vertragselementapplikationnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, Vertragselementapplikationnr))
             Globals.Conn.OpenConnection()
             daGet_Data.Fill(dtGet_Data)
-            Globals.Conn.CloseConnection(True)
             Return dtGet_Data
         Catch ex As Exception
             Throw New System.Exception("clsVertragselementApplikation::" & scmGet_Data.CommandText & "::Error occured." & ex.Message, ex)
         Finally
+            Globals.Conn.CloseConnection(True)
             scmGet_Data.Dispose()
             daGet_Data.Dispose()
         End Try
@@ -199,7 +201,6 @@ Public Class clsVertragselementApplikation
 
             Globals.Conn.OpenConnection()
             scmIDCounter.ExecuteNonQuery() 'Get the IDCounter
-            Globals.Conn.CloseConnection(True)
             If scmIDCounter.Parameters("@counter").Value > 0 Then
                 Return False
             Else
@@ -208,6 +209,7 @@ Public Class clsVertragselementApplikation
         Catch ex As Exception
             Throw New System.Exception("clsVertragselementApplikation::" & scmIDCounter.CommandText & "::Error occured." & ex.Message, ex)
         Finally
+            Globals.Conn.CloseConnection(True)
             scmIDCounter.Dispose()
             daIDCounter.Dispose()
         End Try
