@@ -173,8 +173,6 @@ Module Module1
                 Return 0
             End If
 
-        Catch ex As Exception
-            Throw
         Finally
             SqlConn.Close()
             sda.Dispose()
@@ -207,8 +205,6 @@ Module Module1
                 Return 0
             End If
 
-        Catch ex As Exception
-            Throw
         Finally
             SqlConn.Close()
             sda.Dispose()
