@@ -1,7 +1,6 @@
 Imports LizMig.QUAVAREL
 Module Module1
     Private SqlConn As New SqlClient.SqlConnection
-    Private SqlCmd As New SqlClient.SqlCommand
     Private Sourcedaten As DataSet = New DataSet
     Private Connectionstring As String
     Private Journalfile As String
@@ -30,7 +29,6 @@ Module Module1
     Private vea As New VV.DB.clsVertragselementApplikation
     Private lvea As New VV.Lizenz.clsLizenzVertragselementApplikation
     Private appl As New VV.DB.clsApplikation
-    Private likauf As New VV.DB.clsLizenzkauf
 
     Sub Main()
         '------------------------------------------------
@@ -121,8 +119,6 @@ Module Module1
     Public Sub Update_Lizenzkauf(ByVal veapplnr As Integer, ByVal veapplnralt As Integer, ByVal lizenznr As Integer)
 
         Dim scm As New SqlClient.SqlCommand
-        Dim sda As New SqlClient.SqlDataAdapter(scm)
-        Dim tblContent As New DataTable
 
         With scm
             .CommandText = "update lizenzkauf set lizenznr=@lizenznr, Vertragselementapplikationnr=@veapplnr where Vertragselementapplikationnr=@veapplnralt"
@@ -146,7 +142,6 @@ Module Module1
             Throw
         Finally
             scm.Dispose()
-            sda.Dispose()
         End Try
 
     End Sub
@@ -160,7 +155,6 @@ Module Module1
         'Select Query zum Daten in DataView laden
         Dim sda As New SqlClient.SqlDataAdapter("Select * from vertragselementapplikation where vertragselementnr<>0 and applikationnr=@id", Connectionstring)
         sda.SelectCommand.Parameters.AddWithValue("@id", ID)
-        Dim scb As New SqlClient.SqlCommandBuilder(sda)
         Dim ds As New DataSet
 
         Try
@@ -176,7 +170,6 @@ Module Module1
         Finally
             SqlConn.Close()
             sda.Dispose()
-            scb.Dispose()
             ds.Dispose()
         End Try
 
@@ -192,7 +185,6 @@ Module Module1
         Dim sda As New SqlClient.SqlDataAdapter("Select * from lizenz where bezeichnung=@bezeichnung", Connectionstring)
         ' Nothing is replaced by an empty string so the parameter always carries a string value.
         sda.SelectCommand.Parameters.AddWithValue("@bezeichnung", If(applikationname, String.Empty))
-        Dim scb As New SqlClient.SqlCommandBuilder(sda)
         Dim ds As New DataSet
 
         Try
@@ -208,7 +200,6 @@ Module Module1
         Finally
             SqlConn.Close()
             sda.Dispose()
-            scb.Dispose()
             ds.Dispose()
         End Try
 
@@ -625,7 +616,6 @@ Module Module1
         ' Clearing first keeps the previous query's result out of Tables(0), which Main reads
         ' after every call that returns True.
         Sourcedaten.Tables.Clear()
-        Dim scb As New SqlClient.SqlCommandBuilder(sda)
 
         Try
             SqlConn.Open()
@@ -638,7 +628,6 @@ Module Module1
         Finally
             SqlConn.Close()
             sda.Dispose()
-            scb.Dispose()
         End Try
 
     End Function

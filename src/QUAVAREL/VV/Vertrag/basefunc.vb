@@ -103,10 +103,7 @@ Public Class clsVertragselementApplikation
     ''' </summary>
     Public Function Check_Lizenzen(ByVal vertragselementapplikationnr As Integer)
         Dim scmIDCounter As New SqlClient.SqlCommand
-        Dim strIDCounterCommand As String = "dbo.sp_check_lizenz"
-        Dim dt As New DataTable
-        Dim daIDCounter As New SqlClient.SqlDataAdapter(scmIDCounter)
-        scmIDCounter.CommandText = strIDCounterCommand
+        scmIDCounter.CommandText = "dbo.sp_check_lizenz"
         scmIDCounter.CommandType = CommandType.StoredProcedure
         scmIDCounter.Connection = Globals.Conn.scoDBConnection
         Try
@@ -131,16 +128,14 @@ Public Class clsVertragselementApplikation
         Finally
             Globals.Conn.CloseConnection(True)
             scmIDCounter.Dispose()
-            daIDCounter.Dispose()
         End Try
     End Function
 
     Public Function Get_Vertragselemente(ByVal Vertragspartnernr As Integer) As DataTable
         Dim scmGet_Data As New SqlClient.SqlCommand
-        Dim strGet_DataCommand As String = "dbo.sp_get_Lizenz_VEApplElemente"
         Dim daGet_Data As New SqlClient.SqlDataAdapter(scmGet_Data)
         Dim dtGet_Data As New DataTable
-        scmGet_Data.CommandText = strGet_DataCommand
+        scmGet_Data.CommandText = "dbo.sp_get_Lizenz_VEApplElemente"
         scmGet_Data.CommandType = CommandType.StoredProcedure
         scmGet_Data.Connection = Globals.Conn.scoDBConnection
         Try
@@ -160,10 +155,9 @@ Public Class clsVertragselementApplikation
     End Function
     Public Function Get_Lizenzverbindungen(ByVal Vertragselementapplikationnr) As DataTable
         Dim scmGet_Data As New SqlClient.SqlCommand
-        Dim strGet_DataCommand As String = "dbo.sp_get_Lizenzverbindungen"
         Dim daGet_Data As New SqlClient.SqlDataAdapter(scmGet_Data)
         Dim dtGet_Data As New DataTable
-        scmGet_Data.CommandText = strGet_DataCommand
+        scmGet_Data.CommandText = "dbo.sp_get_Lizenzverbindungen"
         scmGet_Data.CommandType = CommandType.StoredProcedure
         scmGet_Data.Connection = Globals.Conn.scoDBConnection
         Try
@@ -186,10 +180,7 @@ Public Class clsVertragselementApplikation
     ''' </summary>
     Public Function Check_Bereits_Vorhanden(ByVal veapplnr As Integer, ByVal applnr As Integer, ByVal versionnr As Integer) As Boolean
         Dim scmIDCounter As New SqlClient.SqlCommand
-        Dim strIDCounterCommand As String = "dbo.sp_check_veappl"
-        Dim dt As New DataTable
-        Dim daIDCounter As New SqlClient.SqlDataAdapter(scmIDCounter)
-        scmIDCounter.CommandText = strIDCounterCommand
+        scmIDCounter.CommandText = "dbo.sp_check_veappl"
         scmIDCounter.CommandType = CommandType.StoredProcedure
         scmIDCounter.Connection = Globals.Conn.scoDBConnection
         Try
@@ -211,7 +202,6 @@ Public Class clsVertragselementApplikation
         Finally
             Globals.Conn.CloseConnection(True)
             scmIDCounter.Dispose()
-            daIDCounter.Dispose()
         End Try
     End Function
 #End Region
