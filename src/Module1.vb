@@ -259,7 +259,7 @@ Module Module1
 
         ' The deactivated element's name is copied into the link's remark; both updates share the
         ' one open connection.
-        lvea.sBemerkung = ve.sBezeichnung.Value.ToString
+        lvea.sBemerkung = ve.sBezeichnung.Value
         lvea.Update()
 
         Conn.CloseConnection(True)
@@ -329,7 +329,7 @@ Module Module1
         ve.daMutiert_am = Now
         ve.Update()
 
-        lvea.sBemerkung = ve.sBezeichnung.Value.ToString
+        lvea.sBemerkung = ve.sBezeichnung.Value
         lvea.Update()
 
         Conn.CloseConnection(True)

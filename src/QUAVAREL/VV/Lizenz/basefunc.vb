@@ -168,7 +168,7 @@ Public Class clsLizenzVertragselementApplikation
     ''' </summary>
     Public Overloads Sub Get_Data(ByVal BaseNr As Integer)
         Me.cpMainConnectionProvider = Globals.Conn
-        Me.iLizenzVEApplNr = CType(BaseNr, System.Data.SqlTypes.SqlInt32)
+        Me.iLizenzVEApplNr = BaseNr
         Globals.Conn.OpenConnection()
         Me.SelectOne()
         Globals.Conn.CloseConnection(True)
