@@ -42,18 +42,10 @@ Public Class clsLizenz
     '------------------------------------------------------------
     Public Overloads Sub Dispose()
         MyBase.Dispose()
-        Try
-        Catch ex As Exception
-        End Try
 
     End Sub
 
     Public Overloads Function get_umgebung(ByVal lizenznr As Integer)
-        Try
-
-
-        Catch ex As Exception
-        End Try
     End Function
     ''' <summary>
     ''' Loads one licence by number. Any values set before this call are overwritten by SelectOne.
