@@ -102,21 +102,21 @@ Public Class clsVertragselementApplikation
     ''' procedure reports 1, True for any other number.
     ''' </summary>
     Public Function Check_Lizenzen(ByVal vertragselementapplikationnr As Integer)
-        Dim scmIDCounter As New SqlClient.SqlCommand
-        scmIDCounter.CommandText = "dbo.sp_check_lizenz"
-        scmIDCounter.CommandType = CommandType.StoredProcedure
-        scmIDCounter.Connection = Globals.Conn.scoDBConnection
+        Dim scmCheck As New SqlClient.SqlCommand
+        scmCheck.CommandText = "dbo.sp_check_lizenz"
+        scmCheck.CommandType = CommandType.StoredProcedure
+        scmCheck.Connection = Globals.Conn.scoDBConnection
         Try
             ' Positional arguments: size 4, nullable, precision 10, scale 0, no source column; the
             ' last one is the value.
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@vertragselementapplikationnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, vertragselementapplikationnr))
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@Returnvalue", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@vertragselementapplikationnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, vertragselementapplikationnr))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@Returnvalue", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
             Globals.Conn.OpenConnection()
-            scmIDCounter.ExecuteNonQuery()
+            scmCheck.ExecuteNonQuery()
             ' The output parameter is filled once execution completes.
             ' The name lookup ignores case, so "@returnvalue" finds the parameter added as
             ' "@Returnvalue".
-            If scmIDCounter.Parameters("@returnvalue").Value = 1 Then
+            If scmCheck.Parameters("@returnvalue").Value = 1 Then
                 Return False
             Else
                 Return True
@@ -124,10 +124,10 @@ Public Class clsVertragselementApplikation
         Catch ex As Exception
             ' Wraps the error with the class and procedure name and keeps the original as the
             ' inner exception.
-            Throw New System.Exception("clsApplikation::" & scmIDCounter.CommandText & "::Error occured." & ex.Message, ex)
+            Throw New System.Exception("clsApplikation::" & scmCheck.CommandText & "::Error occured." & ex.Message, ex)
         Finally
             Globals.Conn.CloseConnection(True)
-            scmIDCounter.Dispose()
+            scmCheck.Dispose()
         End Try
     End Function
 
@@ -179,29 +179,29 @@ Public Class clsVertragselementApplikation
     ''' True means no match yet: the counter is 0. Example: a counter of 2 returns False.
     ''' </summary>
     Public Function Check_Bereits_Vorhanden(ByVal veapplnr As Integer, ByVal applnr As Integer, ByVal versionnr As Integer) As Boolean
-        Dim scmIDCounter As New SqlClient.SqlCommand
-        scmIDCounter.CommandText = "dbo.sp_check_veappl"
-        scmIDCounter.CommandType = CommandType.StoredProcedure
-        scmIDCounter.Connection = Globals.Conn.scoDBConnection
+        Dim scmCheck As New SqlClient.SqlCommand
+        scmCheck.CommandText = "dbo.sp_check_veappl"
+        scmCheck.CommandType = CommandType.StoredProcedure
+        scmCheck.Connection = Globals.Conn.scoDBConnection
         Try
             ' veapplnr is sent as @venr.
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@venr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, veapplnr))
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@applnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, applnr))
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@versionnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, versionnr))
-            scmIDCounter.Parameters.Add(New SqlClient.SqlParameter("@counter", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@venr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, veapplnr))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@applnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, applnr))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@versionnr", SqlDbType.Int, 4, ParameterDirection.Input, True, 10, 0, "", DataRowVersion.Proposed, versionnr))
+            scmCheck.Parameters.Add(New SqlClient.SqlParameter("@counter", SqlDbType.Int, 4, ParameterDirection.Output, True, 10, 0, "", DataRowVersion.Proposed, 0))
 
             Globals.Conn.OpenConnection()
-            scmIDCounter.ExecuteNonQuery() 'Get the IDCounter
-            If scmIDCounter.Parameters("@counter").Value > 0 Then
+            scmCheck.ExecuteNonQuery()
+            If scmCheck.Parameters("@counter").Value > 0 Then
                 Return False
             Else
                 Return True
             End If
         Catch ex As Exception
-            Throw New System.Exception("clsVertragselementApplikation::" & scmIDCounter.CommandText & "::Error occured." & ex.Message, ex)
+            Throw New System.Exception("clsVertragselementApplikation::" & scmCheck.CommandText & "::Error occured." & ex.Message, ex)
         Finally
             Globals.Conn.CloseConnection(True)
-            scmIDCounter.Dispose()
+            scmCheck.Dispose()
         End Try
     End Function
 #End Region
